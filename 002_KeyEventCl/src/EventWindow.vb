@@ -3,7 +3,7 @@ Imports Microsoft.WindowsCE.Forms
 Friend Class EventWindow
     Inherits Microsoft.WindowsCE.Forms.MessageWindow
 
-    Public MsgProcessedEvent As MsgProcessedEventHandler
+    Public Event MsgProcessed As MsgProcessedEventHandler
     Public msgIdicon As Integer
     Public msgIdmenu As Integer
 

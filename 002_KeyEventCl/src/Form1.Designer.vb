@@ -106,7 +106,6 @@ Partial Class Form1
       Me.txtPortNo.Name = "txtPortNo"
       Me.txtPortNo.Size = New System.Drawing.Size(110, 23)
       Me.txtPortNo.TabIndex = 19
-      Me.txtPortNo.Text = "NumTextBox1"
       '
       'txtIPAddr
       '
