@@ -14,6 +14,9 @@ static class ScanExample
         CBScanner scanner = new CBScanner();
         scanner.Enable(true);
         Console.WriteLine("model: " + scanner.GetModelName() + ", serial: " + scanner.GetModelSerialNumber());
+        scanner.TriggerEnable(false);
+        Console.WriteLine("trigger enabled: " + scanner.IsTriggerEnabled());
+        scanner.TriggerEnable(true);
         int reads = 0;
         scanner.OnScanned += (data, nLen, barType, err) =>
         {

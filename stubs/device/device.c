@@ -1,11 +1,12 @@
 /*
  * Stand-in for the terminal: Windows CE's coredll, the radio's UnitApi and the scanner's
  * BCDCore.dll, which are not to be had off the device. One library with one state, loaded as
- * libcoredll.so; libCoredll.so, libUnitApi.so and libBCDCore.so only link to it.
+ * libcoredll.so, and linked as libCoredll.so, libUnitApi.so and libBCDCore.so.
  * It holds what the code calls and nothing more, and reads the device console: one command a
  * line from standard input, or through DeviceCommand (see the README).
  */
 #include <pthread.h>
+#include <stdarg.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -28,14 +29,13 @@ typedef uint16_t WCHAR;
 #define WM_SCANNED 31607
 
 static pthread_mutex_t lock = PTHREAD_MUTEX_INITIALIZER;
-static int last_error;
+static __thread int last_error;
 
 static BOOL fail(int error) { last_error = error; return 0; }
 int GetLastError(void) { return last_error; }
 
-static void say(const char *fmt, ...) __attribute__((format(printf, 1, 2)));
-#include <stdarg.h>
-static void say(const char *fmt, ...)
+/* One line on standard output, at once. */
+__attribute__((format(printf, 1, 2))) static void say(const char *fmt, ...)
 {
     va_list ap;
     va_start(ap, fmt);
