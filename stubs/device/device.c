@@ -526,18 +526,22 @@ BOOL BcdImageStreamStop(void) { if (scanner.stream == 2) { scanner.stream = 1; r
 BOOL BcdImageStreamRead(uint8_t *buffer, unsigned *size) { return scanner.stream == 2 && picture(buffer, size); }
 
 /* ---- The device console ---- */
-static void scan(const char *data, int type, intptr_t err)
+/* A read of DATA posts WM_SCANNED with LParam 0; a misread (no DATA) posts it with LParam 1
+ * and leaves the last read as it was. */
+static void scan(const char *data, int type)
 {
-    if (!scanner.open || !scanner.enabled || (type >= 0 && type <= MAX_TYPE && scanner.off[type])) {
+    if (!scanner.open || !scanner.enabled || (data && type >= 0 && type <= MAX_TYPE && scanner.off[type])) {
         say("scanner: nothing read");
         return;
     }
-    size_t n = 0;
-    for (; data[n] && n < 255; n++) scanner.data[n] = (unsigned char)data[n];
-    scanner.data[n] = 0;
-    scanner.length = (unsigned)n;
-    scanner.bar_type = type;
-    PostMessage(scanner.hwnd, WM_SCANNED, 0, err);
+    if (data) {
+        size_t n = 0;
+        for (; data[n] && n < 255; n++) scanner.data[n] = (unsigned char)data[n];
+        scanner.data[n] = 0;
+        scanner.length = (unsigned)n;
+        scanner.bar_type = type;
+    }
+    PostMessage(scanner.hwnd, WM_SCANNED, 0, data ? 0 : 1);
 }
 
 void DeviceCommand(const char *line)
@@ -554,9 +558,9 @@ void DeviceCommand(const char *line)
     } else if (!strcmp(word, "nolink")) {
         radio.link_up = 0;
     } else if (!strcmp(word, "scan") && fields >= 2) {
-        scan(text, fields == 3 ? number : DEFAULT_TYPE, 0);
+        scan(text, fields == 3 ? number : DEFAULT_TYPE);
     } else if (!strcmp(word, "misread")) {
-        scan("", 0, 1);
+        scan(NULL, 0);
     } else if (!strcmp(word, "tap")) {
         if (tray.shown) PostMessage(tray.hwnd, tray.callback, 0, WM_LBUTTONDOWN);
         else say("tray: no icon");
