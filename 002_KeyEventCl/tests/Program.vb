@@ -50,7 +50,13 @@ Friend Class Program
     Friend Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
         Dim limit As DateTime = DateTime.Now.AddSeconds(20)
         Do Until condition()
-            If DateTime.Now > limit Then Throw New TimeoutException()
+            If DateTime.Now > limit Then
+                Dim open As String = ""
+                For Each f As Form In Application.OpenForms
+                    open &= " [" & f.Text & "]"
+                Next
+                Throw New TimeoutException("open forms:" & open)
+            End If
             Thread.Sleep(50)
         Loop
     End Sub
@@ -88,7 +94,13 @@ Friend Class Program
     Friend Sub Close()
         If main.IsAlive Then
             Form.BeginInvoke(New MethodInvoker(AddressOf Form.Close))
-            main.Join(20000)
+            ' Under Mono, closing the socket can interrupt its pending receive (ERR:10004), which the
+            ' program reports under 通信失敗 before it ends.
+            WaitFor(Function()
+                        Dim box As Form = OpenBox("通信失敗")
+                        If box IsNot Nothing Then box.Invoke(New MethodInvoker(Sub() box.DialogResult = DialogResult.OK))
+                        Return Not main.IsAlive
+                    End Function)
         End If
     End Sub
 End Class
