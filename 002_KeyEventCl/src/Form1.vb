@@ -367,7 +367,8 @@ Public Class Form1
             TimerIcon.Enabled = False
             iconMsg = CreateNotifyIcon(eventWnd, hIcon, "")
             eventWnd.msgIdicon = iconMsg
-            ' Each trip to the tray adds the handler again, so the one from the last trip goes first.
+            ' Every trip to the tray comes here: the last trip's handler goes first, or a tap would
+            ' show the menu once for each trip.
             RemoveHandler eventWnd.MsgProcessed, AddressOf eventWnd_MsgProcessed
             AddHandler eventWnd.MsgProcessed, AddressOf eventWnd_MsgProcessed
             TimerIconStep = 0
