@@ -48,4 +48,18 @@ public class CBScannerTests
         Assert.Equal(new[] { "12345670 8 8 0" }, reads.GetRange(2, reads.Count - 2));
         scanner.Close();
     }
+
+    [Fact]
+    public void CapturedImageIsThePictureInFrontOfTheReader()
+    {
+        CBScanner scanner = new CBScanner();
+        Assert.True(scanner.CaptureImage());
+        using (System.Drawing.Bitmap image = scanner.GetImageBitmap())
+        {
+            for (int y = 0; y < image.Height; y++)
+                for (int x = 0; x < image.Width; x++)
+                    Assert.Equal(System.Drawing.Color.FromArgb(0x80, 0x80, 0x80).ToArgb(), image.GetPixel(x, y).ToArgb());
+        }
+        scanner.Close();
+    }
 }

@@ -464,10 +464,10 @@ const WCHAR *BcdGetBarTypeString(unsigned type)
     return u"Unknown";
 }
 
-/* Images: a small 24-bit grey picture; under Mono an HBITMAP is a libgdiplus bitmap. */
+/* Images: a small 32-bit grey picture; under Mono an HBITMAP is a libgdiplus bitmap. */
 #define IMAGE_W 64
 #define IMAGE_H 48
-#define IMAGE_BYTES (IMAGE_W * 3 * IMAGE_H)
+#define IMAGE_BYTES (IMAGE_W * 4 * IMAGE_H)
 static void *gdiplus(const char *name)
 {
     void *lib = dlopen("libgdiplus.so.0", RTLD_NOW);
@@ -494,10 +494,10 @@ void *BcdCreateDIBSection(BmpFormat *bmp)
     put32(file, 14, 40);
     put32(file, 18, IMAGE_W);
     put32(file, 22, (uint32_t)-IMAGE_H); /* top-down */
-    put32(file, 26, 1 | 24 << 16);       /* planes, bits per pixel */
+    put32(file, 26, 1 | 32 << 16);       /* planes, bits per pixel */
     put32(file, 34, IMAGE_BYTES);
     void *bitmap = NULL;
-    if (create(IMAGE_W, IMAGE_H, IMAGE_W * 3, 0x21808 /* PixelFormat24bppRGB */, bmp->pImageData, &bitmap) != 0) {
+    if (create(IMAGE_W, IMAGE_H, IMAGE_W * 4, 0x22009 /* PixelFormat32bppRGB */, bmp->pImageData, &bitmap) != 0) {
         free(file);
         return NULL;
     }
@@ -514,7 +514,7 @@ void BcdDestroyDIBSection(void *bitmap)
 static BOOL picture(uint8_t *buffer, unsigned *size)
 {
     if (!buffer || !scanner.open) return 0;
-    memset(buffer, 0x80, IMAGE_BYTES);
+    for (unsigned i = 0; i < IMAGE_BYTES; i++) buffer[i] = i % 4 == 3 ? 0xFF : 0x80; /* B, G, R, unused */
     if (size) *size = IMAGE_BYTES;
     return 1;
 }
