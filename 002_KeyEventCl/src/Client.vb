@@ -72,8 +72,9 @@ Public Class Client
             MessageBox.Show(msg, "Exception", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
             GoTo RET
         End Try
-        ' Only the first address the lookup returns is used.
-        serverAddr = hostinfo.AddressList(0)
+        ' The socket is IPv4, so the first IPv4 address the lookup returns is used, or the first
+        ' address if it returns none.
+        serverAddr = If(Array.Find(hostinfo.AddressList, Function(a) a.AddressFamily = AddressFamily.InterNetwork), hostinfo.AddressList(0))
 
 RET:
         Return serverAddr
@@ -141,6 +142,7 @@ RET:
             End Try
 
             Try
+                connectDone.Reset()
                 ClientSocket.BeginConnect(serverEndPoint, New AsyncCallback(AddressOf ConnectCallback), ClientSocket)
                 connectDone.WaitOne()
             Catch ex As ObjectDisposedException
@@ -244,6 +246,7 @@ RET:
         ' been answered.
         SetConnect(ConnStatus.CS_Auth)
         Try
+            receiveDone.Reset()
             socket1.BeginReceive(Buff, 0, BuffSize, SocketFlags.None, AddressOf ReceiveCallback, socket1)
             ' This blocks the connect callback thread until ReceiveCallback starts.
             receiveDone.WaitOne()
@@ -271,10 +274,10 @@ RET:
             receiveDone.Set()
             BytesRead = socket1.EndReceive(ar)
         Catch ex As ObjectDisposedException
-            SetConnect(ConnStatus.CS_Disconnect)
-            ' The field is cleared only if the failed socket is still the current one and is
-            ' no longer connected, so a socket from a later Open is kept.
-            If ClientSocket.Equals(socket1) = True AndAlso ClientSocket.Connected = False Then
+            ' The status and the field are cleared only if the failed socket is still the current
+            ' one and is no longer connected, so a socket from a later Open is kept.
+            If socket1.Equals(ClientSocket) = True AndAlso socket1.Connected = False Then
+                SetConnect(ConnStatus.CS_Disconnect)
                 ' 受信中に切断された場合自身が送られてくるケースあり。
                 ClientSocket = Nothing
             End If
@@ -284,11 +287,13 @@ RET:
             Dim msg As String = ""
             msg = SockErrorConvert(ex.ErrorCode)
             MessageBox.Show(msg, "通信失敗", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
-            SetConnect(ConnStatus.CS_Disconnect)
-            If ClientSocket.Connected = True Then
-                ClientSocket.Close()
+            ' A reset leaves the socket not connected, and it is closed all the same. As above, a
+            ' socket from a later Open is kept.
+            socket1.Close()
+            If socket1.Equals(ClientSocket) = True Then
+                SetConnect(ConnStatus.CS_Disconnect)
+                ClientSocket = Nothing
             End If
-            ClientSocket = Nothing
             Exit Sub
         End Try
 
@@ -335,6 +340,7 @@ RET:
             byteSendData = Encoding.UTF8.GetBytes(SendMsg)
 
             Try
+                Client.sendDone.Reset()
                 ClientSocket.BeginSend(byteSendData, 0, byteSendData.Length, SocketFlags.None, New AsyncCallback(AddressOf SendCallback), ClientSocket)
                 ' This blocks until SendCallback starts. It is also called from
                 ' ReceiveCallback, which relies on the callback signalling before EndSend.

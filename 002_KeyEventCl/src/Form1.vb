@@ -81,7 +81,7 @@ Public Class Form1
    Private client As Client
    Private registry As Registry
    Private scann As Scan
-   Private wLan As WLAN = New WLAN
+   Private wLan As WLAN
 
    ''' <summary>
    ''' The socket steps run in order, one per timer tick. A failure or a declined reconnect ends in
@@ -187,10 +187,10 @@ Public Class Form1
       Dim caption As String = "確認"
       If MessageBox.Show(msg, caption, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
          registry.IPAddr = txtIPAddr.Text
-         ' Val stops at the first non-digit, so "80x" gives 80 and an empty box gives 0. CInt
-         ' throws OverflowException above the Integer range. The values are saved even if
-         ' reconnecting is declined.
-         registry.PortNo = CInt(Val(txtPortNo.Text))
+         ' Val stops at the first non-digit, so "80x" gives 80 and an empty box gives 0. A number
+         ' above the Integer range is saved as Integer.MaxValue, which the connect then reports as
+         ' out of range. The values are saved even if reconnecting is declined.
+         registry.PortNo = CInt(Math.Min(Val(txtPortNo.Text), Integer.MaxValue))
          msg = "再接続しますか？"
          If MessageBox.Show(msg, caption, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
             SocketStep = ESOKET_STEP.ESS_WLAN_WAIT
@@ -230,7 +230,7 @@ Public Class Form1
 
    Public Function GetPort() As Integer
       ' This reads the text box, not the saved value, so unsaved edits are returned.
-      Return CInt(Val(txtPortNo.Text))
+      Return CInt(Math.Min(Val(txtPortNo.Text), Integer.MaxValue))
    End Function
 
    Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Timer1.Tick
@@ -261,8 +261,9 @@ Public Class Form1
          Case 1
             If wLan.IsConnect() Then
                ssidText &= wLan.GetSSID()
+               ' A failed signal query gives no value, and none is shown.
                Dim signalText As String = wLan.GetSignalValue().ToString()
-               rxText = rxText & signalText & "db"
+               If signalText <> "" Then rxText = rxText & signalText & "db"
             Else
                WLANStep = 0
             End If
@@ -461,8 +462,9 @@ Public Class Form1
       My.Forms.Form1.nid.uFlags = 2
       My.Forms.Form1.nid.hIcon = icon
       My.Forms.Form1.nid.uID = 1
-      ' This reuses the buffer allocated in CreateNotifyIcon, so it is only valid between
-      ' CreateNotifyIcon and DestroyNotifyIcon.
+      ' This reuses the buffer allocated in CreateNotifyIcon. Outside CreateNotifyIcon and
+      ' DestroyNotifyIcon there is no icon to change, and the icon added later shows hIcon.
+      If My.Forms.Form1.structPtr = IntPtr.Zero Then Exit Sub
       Marshal.StructureToPtr(My.Forms.Form1.nid, My.Forms.Form1.structPtr, False)
       Dim result As Boolean = Shell_NotifyIcon(TrayConstants.NIM_MODIFY, My.Forms.Form1.structPtr)
       If Not result Then

@@ -234,7 +234,7 @@ Partial Public Class WLAN
   End Function
 
   '電波の強さを取得する関数
-  Public Function GetSignalValue() As Integer
+  Public Function GetSignalValue() As Integer?
       ' Four data bytes hold the RSSI. The same buffer goes in and out, so the OID and name
       ' pointer are sent in place and the result overwrites it.
       Dim ndis As NDISUIO_QUERY_OID = New NDISUIO_QUERY_OID(DeviceName, 4)
@@ -242,10 +242,13 @@ Partial Public Class WLAN
       Dim ret As Boolean
       Dim bRet As Integer = 0
       ret = GetOidValue(hNdis, IOCTL_NDISUIO_QUERY_OID_VALUE, ndis.bBuffer(0), ndis.bBuffer.Length, ndis.bBuffer(0), ndis.bBuffer.Length, bRet, Nothing)
+      ' A failed query returns Nothing.
+      Dim value As Integer? = Nothing
       If ret = False Then
           Dim er As Integer = GetLastError()
+      Else
+          value = ndis.Data
       End If
-      Dim value As Integer = ndis.Data
       ndis.Free()
       Return value
   End Function

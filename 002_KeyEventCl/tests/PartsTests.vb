@@ -58,6 +58,7 @@ Public Class WLANTests
             Program.DeviceCommand("nolink")
             Assert.False(wLan.IsConnect())
             Assert.Equal("", wLan.GetSSID())
+            Assert.Null(wLan.GetSignalValue())
         Finally
             wLan.Free()
         End Try

@@ -172,9 +172,17 @@ namespace BCD.net
 
 		~CBScanner(){
 		}
+		protected override void Dispose(bool disposing){
+			if(disposing){
+				this.Close();
+			}
+			base.Dispose(disposing);
+		}
 		public void Close(){
 			BcdDestroyDIBSection(_hBitmap);
+			_hBitmap = IntPtr.Zero;
 			CBScanner.BcdClose();
+			scanMsgWnd.Dispose();
 		}
 		public unsafe void CallScanMsgEventHandle(){
 			char* itmp =  CBScanner.BcdGetString();
