@@ -187,10 +187,8 @@ Public Class Form1
       Dim caption As String = "確認"
       If MessageBox.Show(msg, caption, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
          registry.IPAddr = txtIPAddr.Text
-         ' Val stops at the first non-digit, so "80x" gives 80 and an empty box gives 0. A number
-         ' above the Integer range is saved as Integer.MaxValue, which the connect then reports as
-         ' out of range. The values are saved even if reconnecting is declined.
-         registry.PortNo = CInt(Math.Min(Val(txtPortNo.Text), Integer.MaxValue))
+         ' The values are saved even if reconnecting is declined.
+         registry.PortNo = GetPort()
          msg = "再接続しますか？"
          If MessageBox.Show(msg, caption, MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button1) = DialogResult.Yes Then
             SocketStep = ESOKET_STEP.ESS_WLAN_WAIT
@@ -229,7 +227,9 @@ Public Class Form1
    End Function
 
    Public Function GetPort() As Integer
-      ' This reads the text box, not the saved value, so unsaved edits are returned.
+      ' This reads the text box, not the saved value, so unsaved edits are returned. Val stops at
+      ' the first non-digit, so "80x" gives 80 and an empty box gives 0. A number above the Integer
+      ' range gives Integer.MaxValue, which the connect then reports as out of range.
       Return CInt(Math.Min(Val(txtPortNo.Text), Integer.MaxValue))
    End Function
 
