@@ -157,8 +157,7 @@ namespace BCD.net
 			try{
 				this.Close();
 				scanMsgWnd.Dispose();
-			}catch(System.Exception e){
-				string err = e.Message;
+			}catch(System.Exception){
 			}
 			
 			scanMsgWnd = new CScanMsgWnd(this);
@@ -187,7 +186,7 @@ namespace BCD.net
 		public unsafe void CallScanMsgEventHandle(){
 			char* itmp =  CBScanner.BcdGetString();
 			string sTmp="";
-			while(*itmp != (char)'\0'){
+			while(*itmp != '\0'){
 				sTmp +=*itmp++;
 			}
 			if(_scanned != null){
@@ -215,7 +214,7 @@ namespace BCD.net
 		public unsafe string GetBarTypeString(uint nBarType){			
 			string sTmp="";
 			char* itmp = CBScanner.BcdGetBarTypeString(nBarType);
-			while(*itmp != (char)'\0'){
+			while(*itmp != '\0'){
 				sTmp +=*itmp++;
 			}
 			return sTmp;
@@ -235,7 +234,7 @@ namespace BCD.net
 		public unsafe string GetModelName(){
 			string sTmp="";
 			char* itmp = CBScanner.BcdGetModelName();
-			while(*itmp != (char)'\0'){
+			while(*itmp != '\0'){
 				sTmp +=*itmp++;
 			}
 			return sTmp;
@@ -243,7 +242,7 @@ namespace BCD.net
 		public unsafe string GetModelSerialNumber(){
 			string sTmp="";
 			char* itmp = CBScanner.BcdGetModelSerialNumber();
-			while(*itmp != (char)'\0'){
+			while(*itmp != '\0'){
 				sTmp +=*itmp++;
 			}
 			return sTmp;
@@ -319,7 +318,7 @@ namespace BCD.net
 			protected override void WndProc(ref Microsoft.WindowsCE.Forms.Message m){
 				
 				switch(m.Msg){
-					case (int)CBScanner.WM_SCANNED:
+					case CBScanner.WM_SCANNED:
 						_scanclass.err = m.LParam.ToInt32();
 						_scanclass.CallScanMsgEventHandle();
 						break;
