@@ -197,21 +197,21 @@ Public Class Form1
    End Sub
 
    Private Sub txtIPAddr_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtIPAddr.TextChanged
-      SetAppltButton()
+      SetApplyButton()
    End Sub
 
    Private Sub txtPortNo_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtPortNo.TextChanged
-      SetAppltButton()
+      SetApplyButton()
    End Sub
 
-   Private Sub SetAppltButton()
-      btnApply.Enabled = IsCahbgeRegistry()
+   Private Sub SetApplyButton()
+      btnApply.Enabled = IsChangeRegistry()
    End Sub
 
    ''' <summary>
    ''' The comparison is on text, so "080" against a saved 80 counts as a change.
    ''' </summary>
-   Private Function IsCahbgeRegistry() As Boolean
+   Private Function IsChangeRegistry() As Boolean
       Dim changed As Boolean = False
       If txtIPAddr.Text <> registry.IPAddr Then
          changed = True
@@ -423,8 +423,8 @@ Public Class Form1
       My.Forms.Form1.nid.hWnd = notifyWindow.Hwnd
       My.Forms.Form1.nid.uCallbackMessage = msgId
       My.Forms.Form1.nid.uID = 1
-      ' 7 is NIF_ALL, which sets the callback message, the icon and the tip.
-      My.Forms.Form1.nid.uFlags = 7
+      ' NIF_ALL sets the callback message, the icon and the tip.
+      My.Forms.Form1.nid.uFlags = TrayConstants.NIF_ALL
       My.Forms.Form1.structPtr = Module1.Memory.AllocHLocal(My.Forms.Form1.nidsize)
       Marshal.StructureToPtr(My.Forms.Form1.nid, My.Forms.Form1.structPtr, False)
       tipChars = Tooltip.ToCharArray()
@@ -457,9 +457,9 @@ Public Class Form1
 
    Public Shared Sub ModifyNotifyICon(ByVal notifyWindow As MessageWindow, ByVal icon As IntPtr)
       My.Forms.Form1.nid.hWnd = notifyWindow.Hwnd
-      ' 2 is NIF_ICON, so only the icon changes and the tooltip bytes after the structure are left
+      ' Only NIF_ICON is set, so the icon changes and the tooltip bytes after the structure are left
       ' as they are.
-      My.Forms.Form1.nid.uFlags = 2
+      My.Forms.Form1.nid.uFlags = TrayConstants.NIF_ICON
       My.Forms.Form1.nid.hIcon = icon
       My.Forms.Form1.nid.uID = 1
       ' This reuses the buffer allocated in CreateNotifyIcon. Outside CreateNotifyIcon and
